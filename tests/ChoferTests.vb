@@ -14,12 +14,6 @@ Public Class ChoferTests
     End Function
 
     <Fact>
-    Sub Insertar()
-        Assert.True(chofer.Insertar("7", "Ana", 1, 101, "111"))
-        Assert.Equal({"7", "Ana", "111"}, Descripcion(101))
-    End Sub
-
-    <Fact>
     Sub DsRecorrerCodigoListsTheCompanysKeysInNumberOrder()
         chofer.Insertar("B", "Ana", 1, 201, "1")
         chofer.Insertar("A", "Luis", 1, 201, "2")
@@ -29,8 +23,8 @@ Public Class ChoferTests
     End Sub
 
     <Fact>
-    Sub DsRecorrerDescripcionTrimsTrailingBlanks()
-        chofer.Insertar("9  ", "Ana Paz  ", 1, 301, "123 ")
+    Sub InsertarStoresTheDriverAndDsRecorrerDescripcionReadsItTrimmed()
+        Assert.True(chofer.Insertar("9  ", "Ana Paz  ", 1, 301, "123 "))
         Assert.Equal({"9", "Ana Paz", "123"}, Descripcion(301))
     End Sub
 
