@@ -29,10 +29,10 @@ Public Class Chofer
         cms.Transaction = myTrans
 
 
-        ' The new key is one more than the current maximum of codChofer. For example, a maximum of
-        ' 41 gives 42.
-        CodChofer = sentFuncion.Maximo("codChofer", "Choferes") + 1
         Try
+            ' The new key is one more than the current maximum of codChofer. For example, a maximum of
+            ' 41 gives 42.
+            CodChofer = sentFuncion.Maximo("codChofer", "Choferes", cms) + 1
             sql = ""
             sql = "INSERT INTO Choferes (CODChofer, CodUsuario, CodEmpresa, NumChofer, DesChofer, FecGra, NUMCEDULA) VALUES ( " & CodChofer & ",  " & CodUSU & ", " & CodEmpresa & ", @NumChofer, @DesChofer, GETDATE(), @NumCedula)"
             cms.CommandText = sql

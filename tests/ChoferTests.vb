@@ -53,4 +53,11 @@ Public Class ChoferTests
         Assert.False(chofer.Insertar("1", "Eva", 1, 602, "2"))
         Assert.Single(Codigos(602))
     End Sub
+
+    <Fact>
+    Sub InsertarRunAtOnceTakeDistinctKeys()
+        For i = 1 To 10
+            Assert.DoesNotContain(False, Enumerable.Range(i * 10, 8).AsParallel().WithDegreeOfParallelism(8).Select(Function(n) New SentChoferes.Chofer().Insertar(n, "Ana", 1, 701, "1")))
+        Next
+    End Sub
 End Class
