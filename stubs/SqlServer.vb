@@ -79,7 +79,7 @@ Module SqlServer
     Sub Run(db As SqliteConnection, w As BinaryWriter, sql As String, values As String())
         Try
             ' SQL Server's lock to the transaction's end: SQLite's write lock, one connection's at a time.
-            If sql.EndsWith(" WITH (UPDLOCK, HOLDLOCK)") Then sql = sql.Remove(sql.Length - 25) : Call New SqliteCommand("PRAGMA user_version = 0", db).ExecuteNonQuery()
+            If sql.Contains("UPDLOCK") Then sql = sql.Split(" WITH (")(0) : Call New SqliteCommand("PRAGMA user_version = 0", db).ExecuteNonQuery()
             Using c As New SqliteCommand(sql, db)
                 For i = 0 To values.Length - 1 Step 2
                     c.Parameters.AddWithValue(values(i), If(values(i + 1), DBNull.Value))
