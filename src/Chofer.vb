@@ -21,7 +21,6 @@ Public Class Chofer
     Dim dtCodigo, dtDescripcion As DataTable
 
     Public Function Insertar(ByVal NUMChofer As String, ByVal DESChofer As String, ByVal CodUSU As Long, ByVal CodEmpresa As Long, ByVal NumCedula As String) As Boolean
-        cnn = New SqlConnection()
         cnn = ser.Abrir()
         Dim cms As SqlCommand = cnn.CreateCommand
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarChofer")
@@ -62,7 +61,6 @@ Public Class Chofer
     End Function
 
     Public Function Eliminar(ByVal codChofer As Long) As Boolean
-        cnn = New SqlConnection()
         cnn = ser.Abrir()
         Dim cms As SqlCommand = cnn.CreateCommand
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "EliminarChofer")
@@ -92,7 +90,6 @@ Public Class Chofer
     End Function
 
     Public Function Modificar(ByVal NUMChofer As String, ByVal DESChofer As String, ByVal CodUSU As Long, ByVal Codigo_De_Empresa As Long, ByVal NumCedula As String) As Boolean
-        cnn = New SqlConnection()
         cnn = ser.Abrir()
         Dim cms As SqlCommand = cnn.CreateCommand
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "ModificarChofer")
